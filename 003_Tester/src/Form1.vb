@@ -28,7 +28,7 @@ Public Class Form1
     Public laneDelay(,) As Integer
     Private TestRunning As Boolean
     Private PauseTestHnd As AutoResetEvent
-    Private Brunswick As LaundroBowling
+    Private Brunswick As LaneThread
     Dim F1 As Form1
 
     ' changes control text on your main form.frm from secondary threads

@@ -521,7 +521,45 @@ namespace SolvaRa
             GSC_ANA_RATEGEN,
             GSC_ANA_INPUTBUFFER,
             GSC_ANA_CLEARBUFFER_ON_SYNC,
-            GSC_ANA_DMA_DEMANDMODE
+            GSC_ANA_DMA_DEMANDMODE,
+
+            /* Names the programs use for the options above */
+            ENCODING = GSC_SIO_ENCODING,
+            TEST_MODE = GSC_SIO_LOOPBACK,
+            RX_INTERRUPT_LEVEL = GSC_SIO_RXALMOST,
+            ABORT_CHARACTERS = GSC_SIO_DTEDCE,
+            SIO_FIFO_THRESHOLD = GSC_SIO_DTEDCE
+        }
+
+        /*
+         * Names the programs use for tokens and flags
+         */
+        public enum ENCODING
+        {
+            JW002 = GSC_TOKENS.GSC_ENCODING_NRZ
+        }
+
+        public enum BUS
+        {
+            PCI = 0x01,
+            PCI_EXPRESS = 0x02
+        }
+
+        public enum INTERRUPT
+        {
+            RX_FIFO_FULL = GSC_INTR_TOKENS.GSC_INTR_RX_FIFO_FULL,
+            RX_ALMOST_FULL = GSC_INTR_TOKENS.GSC_INTR_RX_FIFO_ALMOST_FULL,
+            TX_COMPLETE = GSC_INTR_TOKENS.GSC_INTR_TX_TRANSFER_COMPLETE
+        }
+
+        public enum INTERRUPT_PRIORITY
+        {
+            TIME_CRITICAL = 15
+        }
+
+        public enum TEST_MODE
+        {
+            LOOP_BACK = GSC_TOKENS.GSC_LOOP_INTERNAL
         }
         /*
          * The Synchronous Configuration Structure
@@ -1635,6 +1673,45 @@ namespace SolvaRa
         /// looking up a name.
         /// </summary>
         public static System.Collections.SortedList ModeStrings = new System.Collections.SortedList();
+    }
+
+    /*
+     * Interrupt callback: the board, channel and interrupt bit that occurred
+     */
+    public delegate void GscCallback(int boardNumber, int channel, int interrupt);
+
+    /*
+     * PCI location of a board found by GscFindBoards
+     */
+    public struct GSC_DEVICES_STRUCT
+    {
+        public int busNumber;
+        public int slotNumber;
+        public int vendorId;
+        public int deviceId;
+    }
+
+    /*
+     * Board information filled by GscGetInfo
+     */
+    [StructLayout(LayoutKind.Sequential)]
+    public class GSC_BOARD_INFO
+    {
+        public int BoardType;
+        public int apiVersion;
+        public int driverVersion;
+        public int fpgaVersion;
+    }
+
+    /*
+     * Physical memory segment: low and high 32 bits of its address, and its size
+     */
+    [StructLayout(LayoutKind.Sequential)]
+    public class PLX_PHYSICAL_MEM
+    {
+        public uint pPhysicalAddr;
+        public uint pPhysicalAddrHi;
+        public uint u32Size;
     }
 
 

@@ -1,0 +1,89 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Reflection;
+using System.Threading;
+using System.Windows.Forms;
+using Xunit.Abstractions;
+using Xunit.Sdk;
+
+/// <summary>
+/// Test helper: runs a program's Main on a UI thread of its own, as the program starts, and
+/// reaches its window from the test thread.
+/// </summary>
+public class ProgramWindow<T> where T : Form
+{
+	public readonly Thread UiThread;
+	public readonly T Form;
+
+	public ProgramWindow ()
+	{
+		MethodInfo main = typeof (T).GetMethod ("Main", BindingFlags.Static | BindingFlags.NonPublic);
+		UiThread = new Thread (() => main.Invoke (null, null));
+		UiThread.SetApartmentState (ApartmentState.STA);
+		UiThread.Start ();
+		Form = WaitFor (() => Find<T> ());
+	}
+
+	/// <summary>The program's open window of that type, once it shows.</summary>
+	public static D Find<D> () where D : Form
+	{
+		return Application.OpenForms.OfType<D> ().FirstOrDefault (f => f.Visible);
+	}
+
+	public static object Get (object owner, string field)
+	{
+		for (Type t = owner.GetType (); t != null; t = t.BaseType)
+		{
+			FieldInfo f = t.GetField (field, BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic);
+			if (f != null)
+				return f.GetValue (owner);
+		}
+		throw new MissingFieldException (owner.GetType ().Name, field);
+	}
+
+	public static R WaitFor<R> (Func<R> found, int timeout = 15000)
+	{
+		DateTime end = DateTime.Now.AddMilliseconds (timeout);
+		R result;
+		while (EqualityComparer<R>.Default.Equals (result = found (), default (R)) && DateTime.Now < end)
+			Thread.Sleep (20);
+		return result;
+	}
+
+	/// <summary>Runs on the UI thread and waits for it.</summary>
+	public R Ui<R> (Func<R> work)
+	{
+		return (R) Form.Invoke (work);
+	}
+
+	public void Ui (Action work)
+	{
+		Form.Invoke (work);
+	}
+
+	public string Text (string control)
+	{
+		return Ui (() => ((Control) Get (Form, control)).Text);
+	}
+
+	public void Click (string button)
+	{
+		Ui (() => ((Button) Get (Form, button)).PerformClick ());
+	}
+
+	/// <summary>Clicks without waiting, for a button that opens a modal dialog.</summary>
+	public void ClickLater (string button)
+	{
+		Form.BeginInvoke ((Action) (() => ((Button) Get (Form, button)).PerformClick ()));
+	}
+}
+
+/// <summary>Runs a class's tests in the order of their names.</summary>
+public class ByName : ITestCaseOrderer
+{
+	public IEnumerable<C> OrderTestCases<C> (IEnumerable<C> testCases) where C : ITestCase
+	{
+		return testCases.OrderBy (c => c.TestMethod.Method.Name);
+	}
+}

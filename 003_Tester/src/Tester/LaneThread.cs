@@ -572,10 +572,10 @@ namespace Tester {
 				// disabled lanes keep their previous delays.
 				if (EnabledCheckBoxes[i].Checked) {
 					try {
-						speed = Convert.ToInt32(SpeedTextBoxes[i].Text) * i;
+						speed = Convert.ToInt32(SpeedTextBoxes[i].Text);
 						oPinPattern.laneDelay[i,0] = -(int) (LaneThread.SPEED_RATIO / speed);
 			
-						pulse_width = Convert.ToInt32(WidthTextBoxes[i].Text) * i * 12;
+						pulse_width = Convert.ToInt32(WidthTextBoxes[i].Text) * 12;
 						// Scales delay0 by pulse width over sensor spacing and keeps its negative
 						// sign. For example, delay0 -1000 with pulse_width 240 gives -6243,
 						// because the cast truncates toward zero.
@@ -583,7 +583,7 @@ namespace Tester {
 						oPinPattern.laneDelay[i,2] = oPinPattern.laneDelay[i,0];		// same speed, so delay2 == delay0
 			
 						// time between pulses
-						oPinPattern.laneDelay[i,3] = (-10000) * Convert.ToInt32(TimeTextBoxes[i].Text) * i;
+						oPinPattern.laneDelay[i,3] = (-10000) * Convert.ToInt32(TimeTextBoxes[i].Text);
 
 					} catch (FormatException) {
 						MessageBox.Show("You must supply valid values for all lane" + (i+1) + " parameters.",

@@ -14,7 +14,22 @@ Public Class Form1
         InitializeComponent()
 
         'Add any initialization after the InitializeComponent() call
+        F1 = Me
+        Brunswick = New LaneThread(0)
+        lanePattern = Brunswick.lanePattern
+        laneDelay = Brunswick.laneDelay
+        LaneThread = New Thread(AddressOf Brunswick.WritePinPattern)
+        LaneThread.Start()
+        ' the lane thread creates its pause event as it starts
+        SpinWait.SpinUntil(Function() Brunswick.pauseTestEvHnd IsNot Nothing)
+        PauseTestHnd = Brunswick.pauseTestEvHnd
 
+        SolvaRa.GscWin32.GscOpen(1, 67078)
+        For channel As Integer = 1 To 2
+            SolvaRa.GscWin32.GscSio4ChannelReset(1, channel)
+            SolvaRa.GscWin32.GscSio4ChannelSetMode(1, channel, 1, 9600)
+            SolvaRa.GscWin32.GscSio4ChannelSetPinMode(1, channel, 66, &H3C)
+        Next
     End Sub
 
     Private LaneThread As Threading.Thread

@@ -18,8 +18,7 @@ public class ProgramWindow<T> where T : Form
 
 	public ProgramWindow ()
 	{
-		MethodInfo main = typeof (T).GetMethod ("Main", BindingFlags.Static | BindingFlags.NonPublic);
-		UiThread = new Thread (() => main.Invoke (null, null));
+		UiThread = new Thread (() => typeof (T).Assembly.EntryPoint.Invoke (null, null));
 		UiThread.SetApartmentState (ApartmentState.STA);
 		UiThread.Start ();
 		Form = WaitFor (() => Find<T> ());
@@ -70,6 +69,14 @@ public class ProgramWindow<T> where T : Form
 	public void Click (string button)
 	{
 		Ui (() => ((Button) Get (Form, button)).PerformClick ());
+	}
+
+	/// <summary>The text of the message box that the program shows, which is then closed.</summary>
+	public string MessageBoxText ()
+	{
+		Form box = WaitFor (() => Application.OpenForms.OfType<Form> ().FirstOrDefault (f => f.Visible && f.GetType ().Name == "MessageBoxForm"));
+		Ui (() => box.Close ());
+		return (string) Get (box, "msgbox_text");
 	}
 
 	/// <summary>Clicks without waiting, for a button that opens a modal dialog.</summary>

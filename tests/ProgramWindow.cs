@@ -11,17 +11,33 @@ using Xunit.Sdk;
 /// Test helper: runs a program's Main on a UI thread of its own, as the program starts, and
 /// reaches its window from the test thread.
 /// </summary>
-public class ProgramWindow<T> where T : Form
+public class ProgramWindow<T> : IDisposable where T : Form
 {
 	public readonly Thread UiThread;
 	public readonly T Form;
+	readonly string exitButton;
 
-	public ProgramWindow ()
+	public ProgramWindow () : this (null)
 	{
+	}
+
+	/// <summary>exitButton, if given, ends the program when the tests are done with it.</summary>
+	protected ProgramWindow (string exitButton)
+	{
+		this.exitButton = exitButton;
 		UiThread = new Thread (() => typeof (T).Assembly.EntryPoint.Invoke (null, null));
 		UiThread.SetApartmentState (ApartmentState.STA);
 		UiThread.Start ();
 		Form = WaitFor (() => Find<T> ());
+	}
+
+	public void Dispose ()
+	{
+		if (exitButton != null && UiThread.IsAlive)
+		{
+			ClickLater (exitButton);
+			UiThread.Join (10000);
+		}
 	}
 
 	/// <summary>The program's open window of that type, once it shows.</summary>
@@ -80,9 +96,9 @@ public class ProgramWindow<T> where T : Form
 	}
 
 	/// <summary>Clicks without waiting, for a button that opens a modal dialog.</summary>
-	public void ClickLater (string button)
+	public IAsyncResult ClickLater (string button)
 	{
-		Form.BeginInvoke ((Action) (() => ((Button) Get (Form, button)).PerformClick ()));
+		return Form.BeginInvoke ((Action) (() => ((Button) Get (Form, button)).PerformClick ()));
 	}
 }
 

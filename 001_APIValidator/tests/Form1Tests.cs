@@ -14,11 +14,10 @@ public class ValidatorWindow : ProgramWindow<Form1>
 	/// <summary>Opens a test's setup dialog, lets choose fill it in, and presses OK or Cancel.</summary>
 	public void Configure (string button, Action<TestSetup> choose, string press = "bOK")
 	{
-		ClickLater (button);
+		IAsyncResult clicked = ClickLater (button);
 		TestSetup ts = WaitFor (() => Find<TestSetup> ());
 		Ui (() => { choose (ts); ((Button) Get (ts, press)).PerformClick (); });
-		WaitFor (() => !ts.Visible);
-		Ui (() => 0);	// the click handler has finished
+		Form.EndInvoke (clicked);
 	}
 
 	public void RunOnly (params string[] checkBoxes)

@@ -82,6 +82,19 @@ public class ProgramWindow<T> : IDisposable where T : Form
 		return Ui (() => ((Control) Get (Form, control)).Text);
 	}
 
+	/// <summary>Whether the control's text comes to contain text.</summary>
+	public bool Shows (string control, string text)
+	{
+		return WaitFor (() => Text (control).Contains (text));
+	}
+
+	/// <summary>The number in a text box, 0 while it is empty.</summary>
+	public int Count (string textBox)
+	{
+		string text = Text (textBox);
+		return text == "" ? 0 : int.Parse (text);
+	}
+
 	public void Click (string button)
 	{
 		Ui (() => ((Button) Get (Form, button)).PerformClick ());
@@ -93,6 +106,14 @@ public class ProgramWindow<T> : IDisposable where T : Form
 		Form box = WaitFor (() => Application.OpenForms.OfType<Form> ().FirstOrDefault (f => f.Visible && f.GetType ().Name == "MessageBoxForm"));
 		Ui (() => box.Close ());
 		return (string) Get (box, "msgbox_text");
+	}
+
+	/// <summary>Presses the exit button: whether Main and the window's named threads then end.</summary>
+	public bool ExitEnds (string button, params string[] threads)
+	{
+		Thread[] workers = threads.Select (t => (Thread) Get (Form, t)).ToArray ();
+		ClickLater (button);
+		return UiThread.Join (10000) && workers.All (t => t.Join (10000));
 	}
 
 	/// <summary>Clicks without waiting, for a button that opens a modal dialog.</summary>

@@ -151,8 +151,7 @@ public class Form1Tests : IClassFixture<ValidatorWindow>
 	[Fact]
 	public void Job4_Exit_ClosesTheWindowAndTheProgramEnds ()
 	{
-		w.Click ("bExit");
-		Assert.True (w.UiThread.Join (10000));
+		Assert.True (w.ExitEnds ("bExit"));
 		Assert.Empty (Application.OpenForms.OfType<Form1> ());
 	}
 }

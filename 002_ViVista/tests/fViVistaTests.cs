@@ -21,13 +21,7 @@ public class ViVistaWindow : ProgramWindow<fViVista>
 
 	public bool LogShows (string text)
 	{
-		return WaitFor (() => Log ().Contains (text));
-	}
-
-	public int Count (string textBox)
-	{
-		string text = Text (textBox);
-		return text == "" ? 0 : int.Parse (text);
+		return Shows ("tbActivityLog", text);
 	}
 }
 
@@ -119,10 +113,7 @@ public class fViVistaTests : IClassFixture<ViVistaWindow>
 		w.Click ("bClear");
 		Assert.Equal ("", w.Log ());
 
-		var threads = new[] { (Thread) ViVistaWindow.Get (w.Form, "xmitThread"), (Thread) ViVistaWindow.Get (w.Form, "fifoThread") };
-		w.ClickLater ("bExit");
-		Assert.True (w.UiThread.Join (10000));
-		Assert.All (threads, t => Assert.True (t.Join (5000)));
+		Assert.True (w.ExitEnds ("bExit", "xmitThread", "fifoThread"));
 	}
 }
 

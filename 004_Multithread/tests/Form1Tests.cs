@@ -16,13 +16,7 @@ public class MultithreadWindow : ProgramWindow<Form1>
 
 	public bool LogShows (string text)
 	{
-		return WaitFor (() => Text ("txtLog").Contains (text));
-	}
-
-	public int Count (string textBox)
-	{
-		string text = Text (textBox);
-		return text == "" ? 0 : int.Parse (text);
+		return Shows ("txtLog", text);
 	}
 
 	public int Maximum (string progressBar)
@@ -103,10 +97,7 @@ public class Form1Tests : IClassFixture<MultithreadWindow>
 		w.Click ("btnClear");
 		Assert.Equal ("", w.Text ("txtLog"));
 
-		var threads = new[] { (Thread) MultithreadWindow.Get (w.Form, "TxThread"), (Thread) MultithreadWindow.Get (w.Form, "RxThread") };
-		w.ClickLater ("btnExit");
-		Assert.True (w.UiThread.Join (10000));
-		Assert.All (threads, t => Assert.True (t.Join (10000)));
+		Assert.True (w.ExitEnds ("btnExit", "TxThread", "RxThread"));
 	}
 }
 

@@ -103,9 +103,6 @@ public class fTesterTests : IClassFixture<ProgramWindow<fTester>>
 	[Fact]
 	public void Job4_OK_StopsTheLaneThreadAndClosesTheWindow ()
 	{
-		Thread laneThread = (Thread) ProgramWindow<fTester>.Get (w.Form, "tLane1");
-		w.ClickLater ("bOK");
-		Assert.True (w.UiThread.Join (10000));
-		Assert.False (laneThread.IsAlive);
+		Assert.True (w.ExitEnds ("bOK", "tLane1"));
 	}
 }

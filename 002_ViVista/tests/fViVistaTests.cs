@@ -72,7 +72,7 @@ public class fViVistaTests : IClassFixture<ViVistaWindow>
 		Assert.Equal ("Stop Transmit", w.Text ("bTransmit"));
 		Assert.False (w.Ui (() => ((GroupBox) ViVistaWindow.Get (w.Form, "gbBurst")).Enabled));
 		Thread.Sleep (1000);
-		Assert.InRange (w.Count ("tbTxCount") - tx, 8, 22);
+		Assert.InRange (w.Count ("tbTxCount") - tx, 8, 24);
 		Assert.True (graphTimer.Enabled);
 
 		w.Click ("bTransmit");

@@ -8,7 +8,6 @@
  * hold 32768 bytes, HDLC keeps each transmit call as one frame, and registered interrupt
  * callbacks are called from a thread of this library that ends when it has nothing left to do.
  */
-#include <errno.h>
 #include <pthread.h>
 #include <stdint.h>
 #include <stdio.h>

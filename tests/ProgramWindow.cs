@@ -111,8 +111,19 @@ public class ProgramWindow<T> : IDisposable where T : Form
 	/// <summary>Presses the exit button: whether Main and the window's named threads then end.</summary>
 	public bool ExitEnds (string button, params string[] threads)
 	{
+		return Ends (() => ClickLater (button), threads);
+	}
+
+	/// <summary>Closes the window as its title bar does: whether Main and the named threads then end.</summary>
+	public bool CloseEnds (params string[] threads)
+	{
+		return Ends (() => Form.BeginInvoke ((Action) Form.Close), threads);
+	}
+
+	bool Ends (Action close, string[] threads)
+	{
 		Thread[] workers = threads.Select (t => (Thread) Get (Form, t)).ToArray ();
-		ClickLater (button);
+		close ();
 		return UiThread.Join (10000) && workers.All (t => t.Join (10000));
 	}
 

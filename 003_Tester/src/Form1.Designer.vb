@@ -8,6 +8,8 @@ Partial Class Form1
             If Not (components Is Nothing) Then
                 components.Dispose()
             End If
+            ' Closing by the title bar ends the lane thread too, as Ok does.
+            Brunswick.abortLaneThread = True
         End If
         MyBase.Dispose(disposing)
     End Sub

@@ -116,17 +116,18 @@ Public Class Form1
                                 time_delay = Int(tbTime3.Text)
                         End Select
                         ' Step delay in hundred-nanosecond units, made negative like entry 3. At
-                        ' 60 MPH, 22176923.08 / 60 = 369615.38, stored as -369615. Speed must be
-                        ' nonzero.
+                        ' 60 MPH, 22176923.08 / 60 = 369615.38, stored as -369615. A speed of 0
+                        ' overflows the Integer and is reported below.
                         laneDelay(LaneNumber, 0) = -Int(SPEED_RATIO / speed)
                         ' Scales the step delay by pulse width over SENSOR_SPACING. Int rounds
                         ' toward negative infinity, so 10 ft at 60 MPH gives -96153.49, stored as
                         ' -96154.
                         laneDelay(LaneNumber, 1) = Int(laneDelay(LaneNumber, 0) * Convert.ToDouble(pulse_width) / SENSOR_SPACING)
                         laneDelay(LaneNumber, 2) = laneDelay(LaneNumber, 0)
-                        ' 50 ms gives -500000. More than 214748 ms overflows an Integer.
+                        ' 50 ms gives -500000. More than 214748 ms overflows an Integer, reported
+                        ' below.
                         laneDelay(LaneNumber, 3) = time_delay * (-10000)  'convert ms to hcms (hundred nanoseconds) and make it a delay
-                    Catch ex As InvalidCastException
+                    Catch ex As Exception When TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
                         MessageBox.Show("You must supply valid values for all lane" & (LaneNumber + 1) & " parameters.", "Parameter Entry Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                         errFlag = True
                         ' Lanes before the failing one are already overwritten, and the test stays
@@ -137,6 +138,7 @@ Public Class Form1
             Next LaneNumber
             If Not errFlag Then
                 'turn on test
+                PauseTestHnd.Set()
                 TestRunning = True
                 bRun.Text = "Pause"
             End If

@@ -49,11 +49,11 @@ namespace Tester {
 
 			// Each pass waits up to 10 ms on pauseTestEvHnd. WaitOne returns true only after Set
 			// was called, and the AutoResetEvent clears itself, so one Set releases one pass.
-			// Without a Set, laneTestRunning flips on every pass.
+			// A Set (Run or Pause) starts or stops the test; while it runs, each pass without one
+			// writes the next step of the pattern.
 			while (!abortLaneThread) {
 				bPause = pauseTestEvHnd.WaitOne(10, false);
-				if (laneTestRunning && bPause != false) {
-					counter = 0;
+				if (laneTestRunning && bPause == false) {
 					// Pin 66 is the pin that the fTester constructor sets to mode 0x3C on both
 					// channels.
 					if ((lanePattern[laneNo,counter] & 1) != 0)
@@ -70,7 +70,7 @@ namespace Tester {
 				else if (laneTestRunning) {
 					laneTestRunning = false;
 				}
-				else {
+				else if (bPause) {
 					laneTestRunning = true;
 				}
 			}
@@ -190,6 +190,8 @@ namespace Tester {
 				if (components != null) {
 					components.Dispose();
 				}
+				// Closing by the title bar ends the lane thread too, as OK does.
+				oPinPattern.abortLaneThread = true;
 			}
 			base.Dispose( disposing );
 		}
@@ -543,7 +545,7 @@ namespace Tester {
 			bool bErrorOnRun = false;
 
 			// A press while running signals the lane thread once and shows Run again. A press
-			// while stopped only fills the tables and does not signal the thread.
+			// while stopped fills the tables and signals the thread to start.
 			if (testRunning) {
 				oPinPattern.pauseTestEvHnd.Set();
 				testRunning = false;
@@ -573,7 +575,8 @@ namespace Tester {
 				if (EnabledCheckBoxes[i].Checked) {
 					try {
 						speed = Convert.ToInt32(SpeedTextBoxes[i].Text);
-						oPinPattern.laneDelay[i,0] = -(int) (LaneThread.SPEED_RATIO / speed);
+						// A speed of 0 overflows here and is reported like text that is no number.
+						oPinPattern.laneDelay[i,0] = -checked((int) (LaneThread.SPEED_RATIO / speed));
 			
 						pulse_width = Convert.ToInt32(WidthTextBoxes[i].Text) * 12;
 						// Scales delay0 by pulse width over sensor spacing and keeps its negative
@@ -583,9 +586,9 @@ namespace Tester {
 						oPinPattern.laneDelay[i,2] = oPinPattern.laneDelay[i,0];		// same speed, so delay2 == delay0
 			
 						// time between pulses
-						oPinPattern.laneDelay[i,3] = (-10000) * Convert.ToInt32(TimeTextBoxes[i].Text);
+						oPinPattern.laneDelay[i,3] = checked((-10000) * Convert.ToInt32(TimeTextBoxes[i].Text));
 
-					} catch (FormatException) {
+					} catch (Exception ex) when (ex is FormatException || ex is OverflowException) {
 						MessageBox.Show("You must supply valid values for all lane" + (i+1) + " parameters.",
 							"Parameter Entry Error", 
 							MessageBoxButtons.OK,
@@ -600,6 +603,7 @@ namespace Tester {
 
 			// we only want to start the test if the user entered reasonable parameters
 			if (!bErrorOnRun) {
+				oPinPattern.pauseTestEvHnd.Set();
 				testRunning = true;
 				bRun.Text = "Pause";
 			}

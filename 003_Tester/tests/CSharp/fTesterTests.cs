@@ -1,3 +1,5 @@
+using System.Collections.Generic;
+using System.Diagnostics;
 using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
@@ -36,12 +38,15 @@ public class fTesterTests : IClassFixture<ProgramWindow<fTester>>
 	}
 
 	[Fact]
-	public void Check_Run_LaneTextThatIsNoNumber_ShowsMessageAndStaysStopped ()
+	public void Check_Run_LaneTextThatIsNoNumberOrSpeedZero_ShowsMessageAndStaysStopped ()
 	{
-		w.Ui (() => ((TextBox) ProgramWindow<fTester>.Get (w.Form, "tbSpeed1")).Text = "fast");
-		w.ClickLater ("bRun");
-		Assert.Equal ("You must supply valid values for all lane1 parameters.", w.MessageBoxText ());
-		Assert.Equal ("Run", w.Text ("bRun"));
+		foreach (string speed in new[] { "fast", "0" })
+		{
+			w.Ui (() => ((TextBox) ProgramWindow<fTester>.Get (w.Form, "tbSpeed1")).Text = speed);
+			w.ClickLater ("bRun");
+			Assert.Equal ("You must supply valid values for all lane1 parameters.", w.MessageBoxText ());
+			Assert.Equal ("Run", w.Text ("bRun"));
+		}
 		w.Ui (() => ((TextBox) ProgramWindow<fTester>.Get (w.Form, "tbSpeed1")).Text = "40");
 	}
 
@@ -77,32 +82,64 @@ public class fTesterTests : IClassFixture<ProgramWindow<fTester>>
 		Check ("chkRight1", false);
 	}
 
-	/// <summary>Runs and pauses until the lane thread, whose loop takes a pause only every other pass, writes the pins.</summary>
-	bool PauseUntilPinsRead (int channel1, int channel2)
+	/// <summary>The pattern step that pin 66 of channels 1 (bit 0) and 2 (bit 1) show.</summary>
+	static int Step ()
 	{
-		for (int i = 0; i < 50; i++)
+		return Pin (1) | Pin (2) << 1;
+	}
+
+	/// <summary>Runs for a while: the changes of step seen, as "from>to"; then pauses.</summary>
+	HashSet<string> RunAndWatchThePins ()
+	{
+		var changes = new HashSet<string> ();
+		w.Click ("bRun");
+		int last = Step ();
+		for (var clock = Stopwatch.StartNew (); clock.ElapsedMilliseconds < 400; )
 		{
-			w.Click ("bRun");
-			w.Click ("bRun");
-			Assert.Equal ("Run", w.Text ("bRun"));
-			Thread.Sleep (20 + i);	// the loop flips its running flag every 10 ms: vary the phase
-			if (Pin (1) == channel1 && Pin (2) == channel2)
-				return true;
+			int step = Step ();
+			if (step != last)
+				changes.Add (last + ">" + step);
+			last = step;
 		}
-		return false;
+		w.Click ("bRun");
+		Assert.Equal ("Run", w.Text ("bRun"));
+		return changes;
 	}
 
 	[Fact]
-	public void Job3_Pause_LaneThreadWritesThePatternToPin66 ()
+	public void Job3_RunThenPause_LaneThreadWritesThePatternToPin66UntilPaused ()
 	{
-		Assert.True (PauseUntilPinsRead (1, 0));
+		Assert.Superset (new HashSet<string> { "1>3", "3>2", "2>0", "0>1" }, RunAndWatchThePins ());
+		Thread.Sleep (50);
+		int paused = Step ();
+		Thread.Sleep (100);
+		Assert.Equal (paused, Step ());
+
 		Check ("chkRight1", true);
-		Assert.True (PauseUntilPinsRead (0, 1));
+		Assert.Superset (new HashSet<string> { "2>3", "3>1", "1>0", "0>2" }, RunAndWatchThePins ());
+		Check ("chkRight1", false);
 	}
 
 	[Fact]
 	public void Job4_OK_StopsTheLaneThreadAndClosesTheWindow ()
 	{
 		Assert.True (w.ExitEnds ("bOK", "tLane1"));
+	}
+}
+
+/// <summary>The C# Tester closed by its title bar, on a window of its own.</summary>
+public class fTesterCloseTests : IClassFixture<ProgramWindow<fTester>>
+{
+	readonly ProgramWindow<fTester> w;
+
+	public fTesterCloseTests (ProgramWindow<fTester> window)
+	{
+		w = window;
+	}
+
+	[Fact]
+	public void TitleBarClose_StopsTheLaneThreadAndTheProgramEnds ()
+	{
+		Assert.True (w.CloseEnds ("tLane1"));
 	}
 }

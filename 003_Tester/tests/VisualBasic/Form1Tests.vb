@@ -109,11 +109,13 @@ Public Class Form1Tests
     End Function
 
     <Fact>
-    Public Sub Check_Run_LaneTextThatIsNoNumber_ShowsMessageAndStaysStopped()
-        EnterLane1("fast")
-        w.ClickLater("bRun")
-        Assert.Equal("You must supply valid values for all lane1 parameters.", w.MessageBoxText())
-        Assert.Equal("Run", w.Text("bRun"))
+    Public Sub Check_Run_LaneTextThatIsNoNumberOrSpeedZero_ShowsMessageAndStaysStopped()
+        For Each speed In {"fast", "0"}
+            EnterLane1(speed)
+            w.ClickLater("bRun")
+            Assert.Equal("You must supply valid values for all lane1 parameters.", w.MessageBoxText())
+            Assert.Equal("Run", w.Text("bRun"))
+        Next
     End Sub
 
     <Fact>
@@ -146,30 +148,63 @@ Public Class Form1Tests
         w.Ui(Sub() w.Control(Of CheckBox)("chkFromRight1").Checked = False)
     End Sub
 
-    ''' <summary>Runs and pauses until the lane thread, whose loop takes a pause only every other pass, writes the pins.</summary>
-    Private Function PauseUntilPinsRead(channel1 As Integer, channel2 As Integer) As Boolean
-        For i = 1 To 50
-            w.Click("bRun")
-            w.Click("bRun")
-            Assert.Equal("Run", w.Text("bRun"))
-            Thread.Sleep(20 + i)   ' the loop flips its running flag every 10 ms: vary the phase
-            If Pin(1) = channel1 AndAlso Pin(2) = channel2 Then Return True
-        Next
-        Return False
+    ''' <summary>The pattern step that pin 66 of channels 1 (bit 0) and 2 (bit 1) show.</summary>
+    Private Shared Function PatternStep() As Integer
+        Return Pin(1) Or Pin(2) << 1
+    End Function
+
+    ''' <summary>Runs for a while: the changes of step seen, as "from>to"; then pauses.</summary>
+    Private Function RunAndWatchThePins() As HashSet(Of String)
+        Dim changes As New HashSet(Of String)
+        w.Click("bRun")
+        Dim last = PatternStep()
+        Dim clock = Stopwatch.StartNew()
+        Do While clock.ElapsedMilliseconds < 400
+            Dim current = PatternStep()
+            If current <> last Then changes.Add(last & ">" & current)
+            last = current
+        Loop
+        w.Click("bRun")
+        Assert.Equal("Run", w.Text("bRun"))
+        Return changes
     End Function
 
     <Fact>
-    Public Sub Job3_Pause_LaneThreadWritesThePatternToPin66()
+    Public Sub Job3_RunThenPause_LaneThreadWritesThePatternToPin66UntilPaused()
         EnterLane1("40")
-        Assert.True(PauseUntilPinsRead(1, 0))
+        Assert.Superset(New HashSet(Of String) From {"1>3", "3>2", "2>0", "0>1"}, RunAndWatchThePins())
+        Thread.Sleep(50)
+        Dim paused = PatternStep()
+        Thread.Sleep(100)
+        Assert.Equal(paused, PatternStep())
+
         w.Ui(Sub() w.Control(Of CheckBox)("chkFromRight1").Checked = True)
-        Assert.True(PauseUntilPinsRead(0, 1))
+        Assert.Superset(New HashSet(Of String) From {"2>3", "3>1", "1>0", "0>2"}, RunAndWatchThePins())
     End Sub
 
     <Fact>
     Public Sub Job4_Ok_StopsTheLaneThreadAndClosesTheWindow()
         Dim laneThread = CType(w.Field("LaneThread"), Thread)
         w.ClickLater("bOk")
+        Assert.True(w.UiThread.Join(10000))
+        Assert.True(laneThread.Join(5000))
+    End Sub
+End Class
+
+''' <summary>The Visual Basic Tester closed by its title bar, on a window of its own.</summary>
+Public Class Form1CloseTests
+    Implements IClassFixture(Of Form1Window)
+
+    Private ReadOnly w As Form1Window
+
+    Public Sub New(window As Form1Window)
+        w = window
+    End Sub
+
+    <Fact>
+    Public Sub TitleBarClose_StopsTheLaneThreadAndTheProgramEnds()
+        Dim laneThread = CType(w.Field("LaneThread"), Thread)
+        w.Form.BeginInvoke(New Action(AddressOf w.Form.Close))
         Assert.True(w.UiThread.Join(10000))
         Assert.True(laneThread.Join(5000))
     End Sub

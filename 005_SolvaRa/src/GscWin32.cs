@@ -39,6 +39,11 @@ namespace SolvaRa
             /* Find installed boards */
             GscFindBoards(ref nBoards, devs);
 
+            // The lists are static: each new instance fills them anew, so that a second one finds
+            // no key already there.
+            EncodingStrings.Clear();
+            ModeStrings.Clear();
+
             // Keys are the integer token values and the list keeps them in ascending key order, so
             // enumeration runs NRZ (71) through Diff BiPhase Level (78), not the order of these
             // Add calls.
@@ -1075,7 +1080,7 @@ namespace SolvaRa
         public static extern int GscSio4ChannelGetMode(
            int boardNumber,
            int channel,
-           int mode,
+           ref int mode,
            ref int bitRate);
 
         /// <summary>

@@ -494,6 +494,10 @@ namespace APIValidator
 					SolvaRa.GscWin32.GscSio4GetLastError (ThruTest.rxBoard, ThruTest.txChannel, 
 															result, fmtmsg, errmsg);
 					lbThruStatus.Text = enc.GetString (fmtmsg);
+					// A test that fails leaves the boards it opened to be closed here.
+					SolvaRa.GscWin32.GscClose (ThruTest.txBoard);
+					if (ThruTest.txBoard != ThruTest.rxBoard)
+						SolvaRa.GscWin32.GscClose (ThruTest.rxBoard);
 				}
 			}
 			else
@@ -506,9 +510,12 @@ namespace APIValidator
 				result = RunDataTransferTest ();
 				if (result != 0)
 				{
-					SolvaRa.GscWin32.GscSio4GetLastError (ThruTest.rxBoard, ThruTest.txChannel, 
+					SolvaRa.GscWin32.GscSio4GetLastError (DataTest.rxBoard, DataTest.txChannel, 
 															result, fmtmsg, errmsg);
 					lbDataStatus.Text = enc.GetString (fmtmsg);
+					SolvaRa.GscWin32.GscClose (DataTest.txBoard);
+					if (DataTest.txBoard != DataTest.rxBoard)
+						SolvaRa.GscWin32.GscClose (DataTest.rxBoard);
 				}
 			}
 			else
@@ -521,9 +528,12 @@ namespace APIValidator
 				result = RunInterruptLatencyTest ();
 				if (result != 0)
 				{
-					SolvaRa.GscWin32.GscSio4GetLastError (ThruTest.rxBoard, ThruTest.txChannel, 
+					SolvaRa.GscWin32.GscSio4GetLastError (IntLatTest.rxBoard, IntLatTest.txChannel, 
 															result, fmtmsg, errmsg);
 					lbIntLatStatus.Text = enc.GetString (fmtmsg);
+					SolvaRa.GscWin32.GscClose (IntLatTest.txBoard);
+					if (IntLatTest.txBoard != IntLatTest.rxBoard)
+						SolvaRa.GscWin32.GscClose (IntLatTest.rxBoard);
 				}
 			}
 			else
@@ -808,7 +818,13 @@ namespace APIValidator
 				result = SolvaRa.GscWin32.GscSio4ChannelTransmitData (IntLatTest.txBoard, IntLatTest.txChannel,
 											txBuffer, bufSize, ref buffIdx);
 				if (result != 0)
+				{
+					// RunSinglePass closes the boards; until then the fields keep the delegates.
+					gchRxAlmost.Free ();
+					gchRxFull.Free ();
+					gchTxComplete.Free ();
 					return result;
+				}
 
 				// Both branches sleep 200 ms so the callbacks can fire and store their timestamps
 				// before they are read below.
@@ -816,6 +832,15 @@ namespace APIValidator
 					System.Threading.Thread.Sleep (200);
 				else
 					System.Threading.Thread.Sleep (200);
+
+				// A pass in which an interrupt did not occur has no time of it to measure, and ends
+				// the test.
+				if (!almostFullOccurred || !fullOccurred)
+				{
+					lbIntLatStatus.Text = "Loop " + Convert.ToString(i+1) + ": the Rx FIFO " +
+						(almostFullOccurred ? "full" : "almost full") + " interrupt did not occur";
+					break;
+				}
 
 				// Times accumulate in 0.01 ms counts; they are divided by loops and then by 100.0
 				// to print milliseconds.
@@ -825,17 +850,20 @@ namespace APIValidator
 				lbIntLatStatus.Refresh ();
 			}
 
-			// loops must be nonzero, or this long division throws DivideByZeroException.
-			rxAlmostTime /= IntLatTest.loops;
-			rxFullTime /= IntLatTest.loops;
+			if (i == IntLatTest.loops)
+			{
+				// loops must be nonzero, or this long division throws DivideByZeroException.
+				rxAlmostTime /= IntLatTest.loops;
+				rxFullTime /= IntLatTest.loops;
 
-			// The values in parentheses are the computed half-FIFO and full-FIFO fill times,
-			// printed for comparison with the measured ones.
-			lbIntLatStatus.Text += String.Format (" Almost Time: {0,6:N} ms ({1,6:N} ms)", rxAlmostTime / 100.0,
-													halfFifoTime) + CrLf;
-			lbIntLatStatus.Text += String.Format (" Full Time  : {0,6:N} ms ({1,6:N} ms)", rxFullTime / 100.0, 
-													bytetime) + CrLf;
-			lbIntLatStatus.Text += String.Format (" Tx Count: {0}", txCompleteCount);
+				// The values in parentheses are the computed half-FIFO and full-FIFO fill times,
+				// printed for comparison with the measured ones.
+				lbIntLatStatus.Text += String.Format (" Almost Time: {0,6:N} ms ({1,6:N} ms)", rxAlmostTime / 100.0,
+														halfFifoTime) + CrLf;
+				lbIntLatStatus.Text += String.Format (" Full Time  : {0,6:N} ms ({1,6:N} ms)", rxFullTime / 100.0, 
+														bytetime) + CrLf;
+				lbIntLatStatus.Text += String.Format (" Tx Count: {0}", txCompleteCount);
+			}
 
 			lbIntLatStatus.Refresh ();
 

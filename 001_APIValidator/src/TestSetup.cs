@@ -248,7 +248,6 @@ namespace APIValidator
 			//
 			// bOK
 			//
-			this.bOK.DialogResult = System.Windows.Forms.DialogResult.OK;
 			this.bOK.Location = new System.Drawing.Point(216, 248);
 			this.bOK.Name = "bOK";
 			this.bOK.TabIndex = 2;
@@ -396,19 +395,30 @@ namespace APIValidator
 		private System.Windows.Forms.Panel panel1;
 		private void bOK_Click(object sender, System.EventArgs e)
 		{
+			int number;
+			// Text that is no number, or no encoding or protocol chosen, keeps the dialog open and
+			// the test as it was.
+			if (!int.TryParse(this.tbLoops.Text, out number) || !int.TryParse(this.tbBitRate.Text, out number) ||
+				!int.TryParse(this.tbPacketSize.Text, out number) || this.cbEncoding.SelectedIndex < 0 ||
+				this.cbProtocol.SelectedIndex < 0)
+			{
+				MessageBox.Show("You must supply valid values for all test parameters.", "Parameter Entry Error",
+					MessageBoxButtons.OK, MessageBoxIcon.Warning);
+				return;
+			}
 			// Indexes map back to 1-based numbers; with nothing selected this gives 0.
 			this.tdef.rxBoard = this.cbRecvBoard.SelectedIndex + 1;
 			this.tdef.rxChannel = this.cbRecvChan.SelectedIndex+1;
 			this.tdef.txBoard = this.cbXmitBoard.SelectedIndex+1;
 			this.tdef.txChannel = this.cbXmitChan.SelectedIndex+1;
-			// Empty or non-numeric text throws FormatException here, after the board and channel
-			// fields are already overwritten.
 			this.tdef.loops = Convert.ToInt32(this.tbLoops.Text);
 			this.tdef.bitRate = Convert.ToInt32(this.tbBitRate.Text);
 			this.tdef.packetSize = Convert.ToInt32(this.tbPacketSize.Text);
 			// Needs an item selected in both the encoding and protocol combos.
 			this.tdef.encoding = (int)GscWin32.EncodingStrings.GetKey(this.cbEncoding.SelectedIndex);
 			this.tdef.protocol = (int)GscWin32.ModeStrings.GetKey(this.cbProtocol.SelectedIndex);
+			// OK is the dialog's result only once the values are taken.
+			this.DialogResult = DialogResult.OK;
 			this.Close();
 		return;
 		}

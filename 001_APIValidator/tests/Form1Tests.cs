@@ -4,6 +4,7 @@ using System.Linq;
 using System.Text.RegularExpressions;
 using System.Windows.Forms;
 using APIValidator;
+using SolvaRa;
 using Xunit;
 
 [assembly: CollectionBehavior (DisableTestParallelization = true)]
@@ -98,6 +99,45 @@ public class Form1Tests : IClassFixture<ValidatorWindow>
 
 		w.Configure ("bCfgData", ts => Select (ts, "cbProtocol", "HDLC"));
 		Assert.Equal (8.0 * 1024 * 1000 / 19200, w.Form.DataTest.packetTransferTime, 6);
+	}
+
+	[Fact]
+	public void Check_Configure_TextThatIsNoNumberOrNothingChosen_KeepsTheDialogOpenAndTheTestAsItWas ()
+	{
+		IAsyncResult clicked = w.ClickLater ("bCfgThroughput");
+		TestSetup ts = ValidatorWindow.WaitFor (() => ValidatorWindow.Find<TestSetup> ());
+		foreach (Action<TestSetup> enter in new Action<TestSetup>[] {
+			t => { Select (t, "cbRecvChan", "2"); Set (t, "tbLoops", ""); },
+			t => { Set (t, "tbLoops", "100"); Select (t, "cbEncoding", "none"); },
+			t => { Select (t, "cbEncoding", "NRZ"); Select (t, "cbProtocol", "none"); } })
+		{
+			w.Ui (() => enter (ts));
+			ts.BeginInvoke ((Action) (() => ((Button) ValidatorWindow.Get (ts, "bOK")).PerformClick ()));
+			Assert.Equal ("You must supply valid values for all test parameters.", w.MessageBoxText ());
+			Assert.True (w.Ui (() => ts.Visible));
+		}
+		w.Ui (() => ((Button) ValidatorWindow.Get (ts, "bCancel")).PerformClick ());
+		w.Form.EndInvoke (clicked);
+		Assert.Equal (1, w.Form.ThruTest.rxChannel);
+		Assert.Equal (100, w.Form.ThruTest.loops);
+	}
+
+	[Fact]
+	public void Check_SecondWrapper_KeepsTheEncodingAndModeNames ()
+	{
+		new GscWin32 ();
+		Assert.Equal (8, GscWin32.EncodingStrings.Count);
+		Assert.Equal (4, GscWin32.ModeStrings.Count);
+	}
+
+	[Fact]
+	public void Check_InterruptThatDoesNotOccurInTime_IsReportedInsteadOfATime ()
+	{
+		// at 1,000,000 bps the Rx FIFO fills in 262 ms, after the 200 ms a pass waits
+		w.Configure ("bCfgIntLat", ts => { Set (ts, "tbBitRate", "1000000"); Set (ts, "tbLoops", "1"); });
+		w.RunOnly ("chkIntLat");
+		Assert.Equal ("Loop 1: the Rx FIFO full interrupt did not occur", w.Text ("lbIntLatStatus"));
+		w.Configure ("bCfgIntLat", ts => { Set (ts, "tbBitRate", "10000000"); Set (ts, "tbLoops", "10"); });
 	}
 
 	[Fact]

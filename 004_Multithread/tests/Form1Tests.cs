@@ -38,6 +38,35 @@ public class Form1Tests : IClassFixture<MultithreadWindow>
 	}
 
 	[Fact]
+	public void Check_ReceiveFifoFillsWhileTheWindowIsBusy_TheBarsShowItOnTheWindowsThread ()
+	{
+		Assert.True (w.LogShows ("Rx Thread for Board #1, Channel #2 started."));
+		Control.CheckForIllegalCrossThreadCalls = true;
+		try
+		{
+			// ten packets as the transmit thread makes them, which pile up in channel 2's FIFO
+			// while the receive thread waits for the busy window
+			byte[] packets = new byte [10 * 268];
+			for (int i = 0; i < packets.Length; i += 4)
+			{
+				packets [i + 1] = (byte) (i / 268);
+				packets [i + 3] = (byte) (i % 268 >> 2);
+			}
+			int rx = w.Count ("txtRxCount");
+			w.Form.BeginInvoke ((System.Action) (() => Thread.Sleep (500)));
+			int id = 0;
+			Assert.Equal (0, GscWin32.GscSio4ChannelTransmitData (1, 1, packets, packets.Length, ref id));
+			Assert.True (MultithreadWindow.WaitFor (() => w.Ui (() => ((ProgressBar) MultithreadWindow.Get (w.Form, "pbRxMax")).Value) > 0, 3000));
+			Assert.True (MultithreadWindow.WaitFor (() => w.Count ("txtRxCount") == rx + 10));
+		}
+		finally
+		{
+			Control.CheckForIllegalCrossThreadCalls = false;
+		}
+		Assert.DoesNotContain ("Error at", w.Text ("txtLog"));
+	}
+
+	[Fact]
 	public void Job1_Open_StartsTheTransmitAndReceiveThreads ()
 	{
 		Assert.Equal ("Multithread", w.Ui (() => w.Form.Text));
@@ -98,6 +127,24 @@ public class Form1Tests : IClassFixture<MultithreadWindow>
 		Assert.Equal ("", w.Text ("txtLog"));
 
 		Assert.True (w.ExitEnds ("btnExit", "TxThread", "RxThread"));
+	}
+}
+
+/// <summary>Multithread closed by its title bar, on a window of its own.</summary>
+public class CloseTests : IClassFixture<MultithreadWindow>
+{
+	readonly MultithreadWindow w;
+
+	public CloseTests (MultithreadWindow window)
+	{
+		w = window;
+	}
+
+	[Fact]
+	public void TitleBarClose_EndsBothThreadsAndTheProgram ()
+	{
+		Assert.True (w.LogShows ("Rx Thread for Board #1, Channel #2 started."));
+		Assert.True (w.CloseEnds ("TxThread", "RxThread"));
 	}
 }
 

@@ -152,9 +152,10 @@ Module CommThreads
                     End If
                 End If
 
-                ' A toggle that just turned continuous mode off sends nothing. Single-transmit and
-                ' timer signals, and a toggle that turns it on, each send one packet.
-                If (Not (Ncomm = MultiTransmitHnd And Not ContinuousMode)) Then
+                ' A toggle that just turned continuous mode off, or the exit signal, sends nothing.
+                ' Single-transmit and timer signals, and a toggle that turns it on, each send one
+                ' packet.
+                If (Ncomm <> ExitHnd And Not (Ncomm = MultiTransmitHnd And Not ContinuousMode)) Then
                     ' 67 groups of 4 bytes fill exactly 268 bytes, so T1 + 3 tops out at 267.
                     For T1 = 0 To PACKET_SIZE - 1 Step 4
                         'Data 16 bit packet count
@@ -173,13 +174,16 @@ Module CommThreads
                     If (ere <> 0) Then
                         GscWin32.GscGetErrorString(ere, ErrorMessage)
                         F1.ChangeControlText(F1.sbMultithread, encoding.GetString(ErrorMessage, 0, GetASCIIByteArrayLength(ErrorMessage)) & Chr(13) & Chr(10))
-                        End
+                        Exit Do
                     End If
                     TxBufferPtrOffset = TxBufferPtrOffset + 1
                     F1.ChangeControlText(F1.tbTxMsgCount, CStr(TxBufferPtrOffset))
                 End If
             End If
         Loop Until (Ncomm = ExitHnd)
+        ContinuousPacketTimer.Stop()
+        F1.FifoGraphUpdateTimer.Stop()
+        RemoveHandler ContinuousPacketTimer.Elapsed, AddressOf PacketTimerEventProcessor
         F1.AppendControlText(F1.tbActivityLog, "TxThread terminating" & Chr(13) & Chr(10))
     End Sub
 

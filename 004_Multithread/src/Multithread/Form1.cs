@@ -92,6 +92,8 @@ namespace Multithread
 			maxTxCount = 0;
 
 			FifoProgressBarUpdateTimer = new System.Timers.Timer(100);
+			// The bars are set on the window's thread.
+			FifoProgressBarUpdateTimer.SynchronizingObject = this;
 			FifoProgressBarUpdateTimer.Elapsed+=new ElapsedEventHandler(GraphTimerEventProcessor);
 			FifoProgressBarUpdateTimer.Start();
 
@@ -126,6 +128,11 @@ namespace Multithread
 				{
 					components.Dispose();
 				}
+				// Closing by the title bar ends the worker threads too, as Exit does, and the
+				// timer stops.
+				RxThread.Abort();
+				TxThread.Abort();
+				FifoProgressBarUpdateTimer.Dispose();
 			}
 			base.Dispose( disposing );
 		}

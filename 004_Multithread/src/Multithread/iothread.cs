@@ -148,12 +148,13 @@ namespace Multithread
 		    ASCIIEncoding AE = new ASCIIEncoding();
 
 			// create an array of wait handles
-			WaitHndls = new AutoResetEvent[3];
+			WaitHndls = new AutoResetEvent[4];
 
 			// main thread will start transmit activity
 			WaitHndls[SingleTransmitHnd] = new AutoResetEvent(false);
 			WaitHndls[MultiTransmitHnd] = new AutoResetEvent(false);
 			WaitHndls[TimerHnd] = new AutoResetEvent(false);
+			WaitHndls[ExitHnd] = new AutoResetEvent(false);
 
 			// setup the timer to increment every 10msec
 			// turn on the timer, we will compare millisecond counts in
@@ -184,6 +185,7 @@ namespace Multithread
 			{
 			    GscWin32.GscGetErrorString(err, errorString);
 			    F1.AppendControlText(F1.txtLog, AE.GetString(errorString, 0, GetASCIIByteArrayLength(errorString)) + CrLf);
+			    GscWin32.GscClose(TxBoard);
 			    return;
 			}
 
@@ -192,6 +194,7 @@ namespace Multithread
 			{
 			    GscWin32.GscGetErrorString(err, errorString);
 			    F1.AppendControlText(F1.txtLog, AE.GetString(errorString, 0, GetASCIIByteArrayLength(errorString)) + CrLf);
+			    GscWin32.GscClose(TxBoard);
 			    return;
 			}
 
@@ -200,6 +203,14 @@ namespace Multithread
 		
 			err = GscWin32.GscSio4ChannelRegisterInterrupt(TxBoard, TxChannel, 8,
 			                                               105, cbTxFifoFull);
+			if (err != 0)
+			{
+			    GscWin32.GscGetErrorString(err, errorString);
+			    F1.AppendControlText(F1.txtLog, AE.GetString(errorString, 0, GetASCIIByteArrayLength(errorString)) + CrLf);
+			    GscWin32.GscClose(TxBoard);
+			    gchTxFifoFull.Free();
+			    return;
+			}
 
 			// send user feedback
 			F1.AppendControlText(F1.txtLog, "Tx Thread for Board #" + TxBoard + ", Channel #" + TxChannel + " started." + CrLf);
@@ -220,7 +231,9 @@ namespace Multithread
 					{
 						// goodbye, clean-up time
 						case ExitHnd:
+						    ContinuousPacketTimer.Stop();
 						    err = GscWin32.GscClose(TxBoard);
+						    gchTxFifoFull.Free();
 						    if (err != 0)
 						    {
 						        GscWin32.GscGetErrorString(err, errorString);
@@ -277,6 +290,7 @@ namespace Multithread
 					{
 					    GscWin32.GscGetErrorString(err, errorString);
 					    F1.AppendControlText(F1.txtLog, AE.GetString(errorString, 0, GetASCIIByteArrayLength(errorString)) + CrLf);
+					    ContinuousPacketTimer.Stop();
 					    return;
 					}
 
@@ -351,8 +365,15 @@ namespace Multithread
 			cbRxFifoFull = new GscCallback(this.rxFifoFull_ISR);
 			gchRxFifoFull = GCHandle.Alloc(cbRxFifoFull);
 		
-			GscWin32.GscSio4ChannelRegisterInterrupt(RxBoard, RxChannel, 64,
+			err = GscWin32.GscSio4ChannelRegisterInterrupt(RxBoard, RxChannel, 64,
 			                                         105, cbRxFifoFull);
+			if (err != 0)
+			{
+			    GscWin32.GscGetErrorString(err, errorString);
+			    F1.AppendControlText(F1.txtLog, AE.GetString(errorString, 0, GetASCIIByteArrayLength(errorString)) + CrLf);
+			    gchRxFifoFull.Free();
+			    return;
+			}
 
 			// send user feedback
 			F1.AppendControlText(F1.txtLog, "Rx Thread for Board #" + RxBoard + ", Channel #" + RxChannel +

@@ -117,6 +117,26 @@ public class fViVistaTests : IClassFixture<ViVistaWindow>
 	}
 }
 
+/// <summary>ViVista closed by its title bar, on a window of its own.</summary>
+public class CloseTests : IClassFixture<ViVistaWindow>
+{
+	readonly ViVistaWindow w;
+
+	public CloseTests (ViVistaWindow window)
+	{
+		w = window;
+	}
+
+	[Fact]
+	public void TitleBarClose_EndsBothThreadsAndTheProgramAndClosesTheBoard ()
+	{
+		Assert.True (w.LogShows ("TxThread starting"));
+		Assert.True (w.CloseEnds ("xmitThread", "fifoThread"));
+		int icr = 0;
+		Assert.NotEqual (0, GscWin32.GscSio4ChannelRegisterRead (1, 2, 24, ref icr));
+	}
+}
+
 /// <summary>
 /// Wrong packets put on the wire from channel 1 to channel 2, on a window of their own: each
 /// one advances the receiver's count past the sender's.

@@ -164,8 +164,8 @@ Module CommThreads
                             'There was an error
                             GscGetErrorString(RetVal, Message)
                             F1.AppendControlText(F1.tbActivityLog, ASCIIEncoding.GetString(Message, 0, GetASCIIByteArrayLength(Message)) & ControlChars.CrLf)
-                            ' An error leaves the sub, so "terminating" is never logged.
-                            Exit Sub
+                            ' An error leaves the loop, as the exit event does.
+                            Exit Do
                         End If
                         TxPacketCount += 1
                         F1.ChangeControlText(F1.tbTxCount, TxPacketCount.ToString)
@@ -176,6 +176,8 @@ Module CommThreads
             Application.DoEvents()
         Loop
 
+        ContinuousPacketTimer.Stop()
+        FifoProgressBarUpdateTimer.Stop()
         F1.AppendControlText(F1.tbActivityLog, "TxThread terminating" & ControlChars.CrLf)
     End Sub
 

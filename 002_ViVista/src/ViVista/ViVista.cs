@@ -138,6 +138,17 @@ namespace ViVista
 					components.Dispose();
 				}
 
+				// Closing by the title bar ends the worker threads too, as Exit does, and the board
+				// and the callbacks are released.
+				fifoThread.Abort();
+				xmitThread.Abort();
+				GscWin32.GscClose(BOARD_NUMBER);
+				if (gchError.IsAllocated)
+					gchError.Free();
+				if (gchRxComplete.IsAllocated)
+					gchRxComplete.Free();
+				if (gchCTS.IsAllocated)
+					gchCTS.Free();
 			}
 			base.Dispose(disposing);
 		}

@@ -128,11 +128,12 @@ namespace Multithread
 				{
 					components.Dispose();
 				}
-				// Closing by the title bar ends the worker threads too, as Exit does, and the
-				// timer stops.
+				// Closing by the title bar ends the worker threads too, as Exit does; the timer
+				// stops and the board, with its interrupts, is closed.
 				RxThread.Abort();
 				TxThread.Abort();
 				FifoProgressBarUpdateTimer.Dispose();
+				GscWin32.GscClose(TX_BOARD);
 			}
 			base.Dispose( disposing );
 		}

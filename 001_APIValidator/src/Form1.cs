@@ -71,7 +71,7 @@ namespace APIValidator
 			ThruTest.packetSize = 128;
 			ThruTest.bitRate = 115200;
 			ThruTest.protocol = 1;
-			ThruTest.encoding = (int) SolvaRa.GscWin32.ENCODING.JW002;
+			ThruTest.encoding = (int) SolvaRa.GscWin32.ENCODING.NRZ;
 			ThruTest.loops = 100;
 			// Protocol 1 takes 10 bits per byte: 10 × 128 × 1000 / 115200 gives 11.11 ms per
 			// packet.
@@ -86,7 +86,7 @@ namespace APIValidator
 			DataTest.packetSize = 1024;
 			DataTest.bitRate = 19200;
 			DataTest.protocol = 2;
-			DataTest.encoding = (int) SolvaRa.GscWin32.ENCODING.JW002;
+			DataTest.encoding = (int) SolvaRa.GscWin32.ENCODING.NRZ;
 			DataTest.loops = 1;
 			// 8 × 1024 × 1000 / 19200 gives 426.67 ms per packet.
 			DataTest.packetTransferTime = 8.0 * DataTest.packetSize * 1000.0 / DataTest.bitRate;
@@ -100,7 +100,7 @@ namespace APIValidator
 			IntLatTest.packetSize = 32768;
 			IntLatTest.bitRate = 10000000;
 			IntLatTest.protocol = 2;
-			IntLatTest.encoding = (int) SolvaRa.GscWin32.ENCODING.JW002;
+			IntLatTest.encoding = (int) SolvaRa.GscWin32.ENCODING.NRZ;
 			IntLatTest.loops = 10;
 			// 8 × 32768 × 1000 / 10,000,000 gives 26.21 ms per packet.
 			IntLatTest.packetTransferTime = 8.0 * IntLatTest.packetSize * 1000.0 / IntLatTest.bitRate;

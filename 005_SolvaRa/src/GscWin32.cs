@@ -541,7 +541,7 @@ namespace SolvaRa
          */
         public enum ENCODING
         {
-            JW002 = GSC_TOKENS.GSC_ENCODING_NRZ
+            NRZ = GSC_TOKENS.GSC_ENCODING_NRZ
         }
 
         public enum BUS

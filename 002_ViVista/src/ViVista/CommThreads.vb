@@ -118,9 +118,9 @@ Module CommThreads
             ' MaxPacketSize is passed as the timeout here, giving a 1000 ms wait. When several
             ' events are set, the lowest index wins.
             RetVal = WaitHandle.WaitAny(WaitHndls, MaxPacketSize, False)
-            ' WaitAny returns 258 (WaitHandle.WaitTimeout) when no handle is set within the wait,
-            ' so a timeout sends nothing and only loops again.
-            If (RetVal <> 258) And (RetVal <> ExitHnd) Then
+            ' WaitAny returns WaitHandle.WaitTimeout when no handle is set within the wait, so a
+            ' timeout sends nothing and only loops again.
+            If (RetVal <> WaitHandle.WaitTimeout) And (RetVal <> ExitHnd) Then
                 If RetVal = MultiTransmitHnd Then
                     If ContinuousMode Then
                         'Turn it off
@@ -139,11 +139,11 @@ Module CommThreads
                 ' A single request, a timer tick or switching continuous mode on sends one packet.
                 ' Switching it off sends nothing.
                 If (RetVal <> MultiTransmitHnd) Or (ContinuousMode = True) Then
-                    For LoopIndex = 1 To 1
+                    For LoopIndex = 1 To PacketBurst
 
                         'Fill with data
                         PacketIndex = 0
-                        PacketLength = 15
+                        PacketLength = CommThreads.PacketSize
                         ' Byte 0 holds the size (15) and byte 2 the low byte of the packet count.
                         ' Bytes 1 and 3 are never written, so they stay zero. Bytes 4 to 14 hold
                         ' their own index, and PacketIndex ends at 15.

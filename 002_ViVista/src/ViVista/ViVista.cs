@@ -403,11 +403,11 @@ namespace ViVista
 
 		public void error_ISR(Int32 boardNumber, Int32 channel, Int32 interrupt)
 		{
-			if (interrupt == 0x08)
+			if (interrupt == (int)GscWin32.GSC_INTR_TOKENS.GSC_INTR_TX_FIFO_FULL)
 			{
 				AppendControlText(tbActivityLog, "Tx FIFO Full Interrupt Occurred" + CrLf);
 			}
-			else if (interrupt == 0x40)
+			else if (interrupt == (int)GscWin32.GSC_INTR_TOKENS.GSC_INTR_RX_FIFO_FULL)
 			{
 				AppendControlText(tbActivityLog, "Rx FIFO Full Interrupt Occurred" + CrLf);
 			}
@@ -422,13 +422,13 @@ namespace ViVista
 			int i=0;
 			int status;
 
-			status=GscWin32.GscSio4ChannelRegisterRead(boardNumber, channel, 26, ref i);
+			status=GscWin32.GscSio4ChannelRegisterRead(boardNumber, channel, (int)GscWin32.GSC_ADDRESSES.USC_DCCR, ref i);
 			if ((i & 0x02) != 0)
 			{
 				// Disable external interrupt while servicing 
-				status=GscWin32.GscSio4ChannelRegisterWrite(boardNumber, channel, 26, 0xC282);
+				status=GscWin32.GscSio4ChannelRegisterWrite(boardNumber, channel, (int)GscWin32.GSC_ADDRESSES.USC_DCCR, 0xC282);
 
-				status=GscWin32.GscSio4ChannelRegisterRead(boardNumber, channel, 28, ref i);
+				status=GscWin32.GscSio4ChannelRegisterRead(boardNumber, channel, (int)GscWin32.GSC_ADDRESSES.USC_MISR, ref i);
 				if ((i & 0x20) != 0)
 				{
 					AppendControlText(tbActivityLog, 
@@ -436,11 +436,11 @@ namespace ViVista
 					AppendControlText(tbActivityLog, CrLf);
 
 					// Clear the external interrupt status bit before re-enabling
-					status=GscWin32.GscSio4ChannelRegisterWrite(boardNumber, channel, 28, 0x20);
+					status=GscWin32.GscSio4ChannelRegisterWrite(boardNumber, channel, (int)GscWin32.GSC_ADDRESSES.USC_MISR, 0x20);
 				}
 
 				// Re-enable interrupt once processing is complete
-				status=GscWin32.GscSio4ChannelRegisterWrite(boardNumber, channel, 26, 0x8200);
+				status=GscWin32.GscSio4ChannelRegisterWrite(boardNumber, channel, (int)GscWin32.GSC_ADDRESSES.USC_DCCR, 0x8200);
 			}
 		}
 
@@ -679,7 +679,7 @@ namespace ViVista
 			int status;
 			GscWin32.GSC_HDLC_CONFIG HDLC;
 
-			status=GscWin32.GscOpen(board, 67078);
+			status=GscWin32.GscOpen(board, GscWin32.GSC_API_VERSION);
 			if (status != 0)
 				return status;
 
@@ -718,14 +718,14 @@ namespace ViVista
 
 			// Allow interrupts to be generated when the TX Fifo is detected as full.
 			status=GscWin32.GscSio4ChannelRegisterInterrupt(board, txChannel, 
-				0x08, 105, cbError);
+				(int)GscWin32.GSC_INTR_TOKENS.GSC_INTR_TX_FIFO_FULL, (int)GscWin32.GSC_TOKENS.GSC_RISING_EDGE, cbError);
 			if (status != 0)
 				return status;
 
 			// Allow interrupts to be generated when the TX FIFO is detected as empty.
 			// This is done to prevent corrupt transmission when data underrun occurs.
 			status=GscWin32.GscSio4ChannelRegisterInterrupt(board, txChannel, 
-				0x02, 105, cbError);
+				0x02, (int)GscWin32.GSC_TOKENS.GSC_RISING_EDGE, cbError);
 			if (status != 0)
 				return status;
 
@@ -739,8 +739,8 @@ namespace ViVista
 				return status;
 
 			// The RX channel reuses the TX configuration, with only these two fields changed.
-			HDLC.ctsPinMode=59;
-			HDLC.interfaceMode=58;
+			HDLC.ctsPinMode=(int)GscWin32.GSC_TOKENS.GSC_PIN_AUTO;
+			HDLC.interfaceMode=(int)GscWin32.GSC_TOKENS.GSC_PIN_DCE;
 			status=GscWin32.GscSio4HdlcSetConfig(board, rxChannel, HDLC);
 			if (status != 0)
 				return status;
@@ -752,7 +752,7 @@ namespace ViVista
 			// This is determined by byte count received or a closing flag being recognized
 			// if receiver is still enabled
 			status=GscWin32.GscSio4ChannelRegisterInterrupt(board, rxChannel, 
-				0x200, 105, cbRxComplete);
+				(int)GscWin32.GSC_INTR_TOKENS.GSC_INTR_RX_TRANSFER_COMPLETE, (int)GscWin32.GSC_TOKENS.GSC_RISING_EDGE, cbRxComplete);
 			if (status != 0)
 				return status;
 
@@ -760,7 +760,7 @@ namespace ViVista
 			// This used to detect the fifo full indicator since the message complete event can get
 			// lost (overwritten) if multiple messages are left unprocessed at a time.
 			status=GscWin32.GscSio4ChannelRegisterInterrupt(board, rxChannel, 
-				0x40, 105, cbError);
+				(int)GscWin32.GSC_INTR_TOKENS.GSC_INTR_RX_FIFO_FULL, (int)GscWin32.GSC_TOKENS.GSC_RISING_EDGE, cbError);
 			if (status != 0)
 				return status;
 
@@ -768,14 +768,14 @@ namespace ViVista
 			// changes of state. Check Application notes for more exact details of how these interrupt
 			// generate events based on the settings in these registers
 			status=GscWin32.GscSio4ChannelRegisterWrite(board, rxChannel, 
-				24, 0x80C2);
+				(int)GscWin32.GSC_ADDRESSES.USC_ICR, 0x80C2);
 			if (status != 0)
 				return status;
 
 			// Configure External interrupt status register to allow master and CTS/DCD interrupts to recognize
 			// changes of state. Check Application notes for more exact details of how these interrupt
 			// generate events based on the settings in these registers
-			status=GscWin32.GscSio4ChannelRegisterWrite(board, rxChannel, 30, 
+			status=GscWin32.GscSio4ChannelRegisterWrite(board, rxChannel, (int)GscWin32.GSC_ADDRESSES.USC_SICR, 
 				0x30);
 			if (status != 0)
 				return status;
@@ -785,8 +785,8 @@ namespace ViVista
 
 			// Use external interrupt (CTS) from channel to detect toggling of CTS pin so that
 			// an interrupt is generated.
-			status=GscWin32.GscSio4ChannelRegisterInterrupt(board, rxChannel, 0x02, 
-				105, cbCTS);
+			status=GscWin32.GscSio4ChannelRegisterInterrupt(board, rxChannel, (int)GscWin32.GSC_INTR_TOKENS.GSC_INTR_USC, 
+				(int)GscWin32.GSC_TOKENS.GSC_RISING_EDGE, cbCTS);
 			if (status != 0)
 				return status;
 
@@ -822,11 +822,11 @@ namespace ViVista
 			int icr=0, icr2=0, cmr=0;
 
 			GscWin32.GscSio4ChannelRegisterRead(BOARD_NUMBER, 
-				RX_CHANNEL, 24, ref icr);
+				RX_CHANNEL, (int)GscWin32.GSC_ADDRESSES.USC_ICR, ref icr);
 			GscWin32.GscSio4ChannelRegisterRead(BOARD_NUMBER, 
-				RX_CHANNEL, 30, ref icr2);
+				RX_CHANNEL, (int)GscWin32.GSC_ADDRESSES.USC_SICR, ref icr2);
 			GscWin32.GscSio4ChannelRegisterRead(BOARD_NUMBER, 
-				RX_CHANNEL, 2, ref cmr);
+				RX_CHANNEL, (int)GscWin32.GSC_ADDRESSES.USC_CMR, ref cmr);
 
 			tbActivityLog.Text+=String.Format("ICR = {0,4:X}, SICR = {1,4:X}, CMR = {2,4:X}", icr, icr2, cmr);
 			tbActivityLog.Text+=CrLf;
@@ -838,13 +838,13 @@ namespace ViVista
 			int value=0;
 
 			GscWin32.GscSio4ChannelGetPinValue(BOARD_NUMBER, TX_CHANNEL, 
-				68, ref value);
+				(int)GscWin32.GSC_TOKENS.GSC_PIN_RTS, ref value);
 
 			// Flips only bit 0 of the pin value read back.
 			value=value^1;
 
 			GscWin32.GscSio4ChannelSetPinValue(BOARD_NUMBER, TX_CHANNEL,
-				68, value);
+				(int)GscWin32.GSC_TOKENS.GSC_PIN_RTS, value);
 		}
 
 		public void AppendControlText(Control ctrl, string text) 

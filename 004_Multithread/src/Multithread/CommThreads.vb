@@ -107,7 +107,7 @@ Module CommThreads
         PacketSize = PACKET_SIZE
         F1.AppendControlText(F1.tbActivityLog, "TxThread starting using board " & CStr(TxBoard) & " and channel " & CStr(TxChannel) & Chr(13) & Chr(10))
         'Open the devices. Windows will make sure that if it has been opened already that handle will be returned
-        ere = GscWin32.GscOpen(TxBoard, &H10606)
+        ere = GscWin32.GscOpen(TxBoard, GscWin32.GSC_API_VERSION)
         If (ere <> 0) Then
             GscWin32.GscGetErrorString(ere, ErrorMessage)
             F1.AppendControlText(F1.tbActivityLog, encoding.GetString(ErrorMessage, 0, GetASCIIByteArrayLength(ErrorMessage)) & Chr(13) & Chr(10))
@@ -209,7 +209,7 @@ Module CommThreads
         Dim T5 As Long
         Dim T6 As Long
         Dim ErrorMessage As Byte()
-        Dim bytes683 As Integer
+        Dim BytesTransferred As Integer
         Dim Rresult As Integer
         Dim i As Integer
         Dim RxBufferPtrOffset As Integer
@@ -254,7 +254,7 @@ Module CommThreads
                 F1.ChangeControlText(F1.sbMultithread, encoding.GetString(ErrorMessage, 0, GetASCIIByteArrayLength(ErrorMessage)))
             End If
             'Wait for the WaitHndls object for the action to finish. The maximum wait time is is five seconds
-            ere = GscWin32.GscSio4ChannelWaitForTransfer(RxBoard, RxChannel, 5000, Rresult, bytes683)
+            ere = GscWin32.GscSio4ChannelWaitForTransfer(RxBoard, RxChannel, 5000, Rresult, BytesTransferred)
             If (ere <> 0) Then
                 GscWin32.GscGetErrorString(ere, ErrorMessage)
                 F1.AppendControlText(F1.tbActivityLog, encoding.GetString(ErrorMessage, 0, GetASCIIByteArrayLength(ErrorMessage)) & Chr(13) & Chr(10))

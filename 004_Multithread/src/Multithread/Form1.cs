@@ -61,7 +61,7 @@ namespace Multithread
 			int fifosize = 0;
 			// The board is open only long enough to read the FIFO sizes. It is closed again before
 			// the transmit thread opens it for the test.
-			GscWin32.GscOpen(TX_BOARD, 67078);
+			GscWin32.GscOpen(TX_BOARD, GscWin32.GSC_API_VERSION);
 
 			// get the fifo sizes
 			GscWin32.GscSio4ChannelFifoSizes(TX_BOARD, 2, ref fifosize);

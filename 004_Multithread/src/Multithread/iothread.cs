@@ -170,7 +170,7 @@ namespace Multithread
 
 			//General Initialization for the transmit channel
 
-			err = GscWin32.GscOpen(TxBoard, 67078);
+			err = GscWin32.GscOpen(TxBoard, GscWin32.GSC_API_VERSION);
 			// Each setup step that fails logs the driver's error text and ends the transmit
 			// thread.
 			if (err != 0)
@@ -201,8 +201,8 @@ namespace Multithread
 			cbTxFifoFull = new GscCallback(this.txFifoFull_ISR);
 			gchTxFifoFull = GCHandle.Alloc(cbTxFifoFull);
 		
-			err = GscWin32.GscSio4ChannelRegisterInterrupt(TxBoard, TxChannel, 8,
-			                                               105, cbTxFifoFull);
+			err = GscWin32.GscSio4ChannelRegisterInterrupt(TxBoard, TxChannel, (int)GscWin32.GSC_INTR_TOKENS.GSC_INTR_TX_FIFO_FULL,
+			                                               (int)GscWin32.GSC_TOKENS.GSC_RISING_EDGE, cbTxFifoFull);
 			if (err != 0)
 			{
 			    GscWin32.GscGetErrorString(err, errorString);
@@ -329,9 +329,8 @@ namespace Multithread
 			    return;
 			}
 
-			// The receiver must use the same protocol and bit rate as the transmitter; this value
-			// equals BIT_RATE.
-			err = GscWin32.GscSio4ChannelSetMode(RxBoard, RxChannel, PROTOCOL, 1600000);
+			// The receiver must use the same protocol and bit rate as the transmitter.
+			err = GscWin32.GscSio4ChannelSetMode(RxBoard, RxChannel, PROTOCOL, BIT_RATE);
 			if (err != 0)
 			{
 			    GscWin32.GscGetErrorString(err, errorString);
@@ -365,8 +364,8 @@ namespace Multithread
 			cbRxFifoFull = new GscCallback(this.rxFifoFull_ISR);
 			gchRxFifoFull = GCHandle.Alloc(cbRxFifoFull);
 		
-			err = GscWin32.GscSio4ChannelRegisterInterrupt(RxBoard, RxChannel, 64,
-			                                         105, cbRxFifoFull);
+			err = GscWin32.GscSio4ChannelRegisterInterrupt(RxBoard, RxChannel, (int)GscWin32.GSC_INTR_TOKENS.GSC_INTR_RX_FIFO_FULL,
+			                                         (int)GscWin32.GSC_TOKENS.GSC_RISING_EDGE, cbRxFifoFull);
 			if (err != 0)
 			{
 			    GscWin32.GscGetErrorString(err, errorString);
@@ -432,7 +431,7 @@ namespace Multithread
 					{
 						F1.AppendControlText(F1.txtLog,
 						                     String.Format("Error at {0,4:X}. Expected {1,2:X}, Received {2,2:X}",
-						                                   i, (System.Convert.ToInt32(last[0])), rxBuffer[i]) + CrLf);
+						                                   i, last[0], rxBuffer[i]) + CrLf);
 						// Only the first mismatch in a packet is logged.
 						break;
 					}
@@ -441,7 +440,7 @@ namespace Multithread
 					{
 						F1.AppendControlText(F1.txtLog,
 						                     String.Format("Error at {0,4:X}. Expected {1,2:X}, Received {2,2:X}",
-						                                   i+1, (last[1]), rxBuffer[i+1]) + CrLf);
+						                                   i+1, last[1], rxBuffer[i+1]) + CrLf);
 						break;
 					}
 

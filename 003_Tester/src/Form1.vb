@@ -1,6 +1,5 @@
 Option Explicit On
 
-Imports CommProcs
 Imports System.Threading
 Imports System.ComponentModel
 
@@ -24,11 +23,11 @@ Public Class Form1
         SpinWait.SpinUntil(Function() Brunswick.pauseTestEvHnd IsNot Nothing)
         PauseTestHnd = Brunswick.pauseTestEvHnd
 
-        SolvaRa.GscWin32.GscOpen(1, 67078)
+        SolvaRa.GscWin32.GscOpen(1, SolvaRa.GscWin32.GSC_API_VERSION)
         For channel As Integer = 1 To 2
             SolvaRa.GscWin32.GscSio4ChannelReset(1, channel)
             SolvaRa.GscWin32.GscSio4ChannelSetMode(1, channel, 1, 9600)
-            SolvaRa.GscWin32.GscSio4ChannelSetPinMode(1, channel, 66, &H3C)
+            SolvaRa.GscWin32.GscSio4ChannelSetPinMode(1, channel, SolvaRa.GscWin32.GSC_TOKENS.GSC_PIN_TX_CLOCK, SolvaRa.GscWin32.GSC_TOKENS.GSC_PIN_GPIO)
         Next
     End Sub
 

@@ -54,16 +54,16 @@ namespace Tester {
 			while (!abortLaneThread) {
 				bPause = pauseTestEvHnd.WaitOne(10, false);
 				if (laneTestRunning && bPause == false) {
-					// Pin 66 is the pin that the fTester constructor sets to mode 0x3C on both
-					// channels.
+					// The transmit clock pin is the one that the fTester constructor sets to GPIO mode on
+					// both channels.
 					if ((lanePattern[laneNo,counter] & 1) != 0)
-						GscWin32.GscSio4ChannelSetPinValue(1, 1, 66, 1);  // all lanes output on the measurement channel
+						GscWin32.GscSio4ChannelSetPinValue(1, 1, (int)GscWin32.GSC_TOKENS.GSC_PIN_TX_CLOCK, 1);  // all lanes output on the measurement channel
 					else
-						GscWin32.GscSio4ChannelSetPinValue(1, 1, 66, 0);
+						GscWin32.GscSio4ChannelSetPinValue(1, 1, (int)GscWin32.GSC_TOKENS.GSC_PIN_TX_CLOCK, 0);
 					if ((lanePattern[laneNo,counter] & 2) != 0)
-						GscWin32.GscSio4ChannelSetPinValue(1, 2, 66, 1);  // all lanes output on the count channel
+						GscWin32.GscSio4ChannelSetPinValue(1, 2, (int)GscWin32.GSC_TOKENS.GSC_PIN_TX_CLOCK, 1);  // all lanes output on the count channel
 					else
-						GscWin32.GscSio4ChannelSetPinValue(1, 2, 66, 0);
+						GscWin32.GscSio4ChannelSetPinValue(1, 2, (int)GscWin32.GSC_TOKENS.GSC_PIN_TX_CLOCK, 0);
 					if (++counter >= 4)
 						counter = 0;
 				}
@@ -93,7 +93,7 @@ namespace Tester {
 		System.Windows.Forms.TextBox[] WidthTextBoxes;
 		System.Windows.Forms.TextBox[] TimeTextBoxes;
 
-		private System.Windows.Forms.GroupBox gnLane1;
+		private System.Windows.Forms.GroupBox gbLane1;
 		private System.Windows.Forms.GroupBox gbLane2;
 		private System.Windows.Forms.GroupBox gbLane3;
 		private System.Windows.Forms.Button bRun;
@@ -171,15 +171,15 @@ namespace Tester {
 			tLane1 = new Thread(new ThreadStart(oPinPattern.WritePinPattern));
 			tLane1.Start();
 
-			GscWin32.GscOpen(1, 67078);
+			GscWin32.GscOpen(1, GscWin32.GSC_API_VERSION);
 
 			GscWin32.GscSio4ChannelReset(1, 1);					// reset the SW module parameters
 			GscWin32.GscSio4ChannelSetMode(1, 1, 1, 9600);		// do SW module specific initializations, must call this
-			GscWin32.GscSio4ChannelSetPinMode(1, 1, 66, 0x3C);
+			GscWin32.GscSio4ChannelSetPinMode(1, 1, (int)GscWin32.GSC_TOKENS.GSC_PIN_TX_CLOCK, (int)GscWin32.GSC_TOKENS.GSC_PIN_GPIO);
 
 			GscWin32.GscSio4ChannelReset(1, 2);					// reset the SW module parameters
 			GscWin32.GscSio4ChannelSetMode(1, 2, 1, 9600);		// do SW module specific initializations, must call this
-			GscWin32.GscSio4ChannelSetPinMode(1, 2, 66, 0x3C);
+			GscWin32.GscSio4ChannelSetPinMode(1, 2, (int)GscWin32.GSC_TOKENS.GSC_PIN_TX_CLOCK, (int)GscWin32.GSC_TOKENS.GSC_PIN_GPIO);
 		}
 
 		/// <summary>
@@ -202,7 +202,7 @@ namespace Tester {
 		/// the contents of this method with the code editor.
 		/// </summary>
 		private void InitializeComponent() {
-			this.gnLane1 = new System.Windows.Forms.GroupBox();
+			this.gbLane1 = new System.Windows.Forms.GroupBox();
 			this.lbTime1 = new System.Windows.Forms.Label();
 			this.lbWidth1 = new System.Windows.Forms.Label();
 			this.lbSpeed1 = new System.Windows.Forms.Label();
@@ -231,14 +231,14 @@ namespace Tester {
 			this.chkEnable3 = new System.Windows.Forms.CheckBox();
 			this.bRun = new System.Windows.Forms.Button();
 			this.bOK = new System.Windows.Forms.Button();
-			this.gnLane1.SuspendLayout();
+			this.gbLane1.SuspendLayout();
 			this.gbLane2.SuspendLayout();
 			this.gbLane3.SuspendLayout();
 			this.SuspendLayout();
 			// 
-			// gnLane1
+			// gbLane1
 			// 
-			this.gnLane1.Controls.AddRange(new System.Windows.Forms.Control[] {
+			this.gbLane1.Controls.AddRange(new System.Windows.Forms.Control[] {
 																				  this.lbTime1,
 																				  this.lbWidth1,
 																				  this.lbSpeed1,
@@ -247,12 +247,12 @@ namespace Tester {
 																				  this.tbSpeed1,
 																				  this.chkRight1,
 																				  this.chkEnable1});
-			this.gnLane1.Location = new System.Drawing.Point(24, 16);
-			this.gnLane1.Name = "gnLane1";
-			this.gnLane1.Size = new System.Drawing.Size(344, 167);
-			this.gnLane1.TabIndex = 0;
-			this.gnLane1.TabStop = false;
-			this.gnLane1.Text = "Lane 1";
+			this.gbLane1.Location = new System.Drawing.Point(24, 16);
+			this.gbLane1.Name = "gbLane1";
+			this.gbLane1.Size = new System.Drawing.Size(344, 167);
+			this.gbLane1.TabIndex = 0;
+			this.gbLane1.TabStop = false;
+			this.gbLane1.Text = "Lane 1";
 			// 
 			// lbTime1
 			// 
@@ -515,14 +515,14 @@ namespace Tester {
 			this.Controls.AddRange(new System.Windows.Forms.Control[] {
 																		  this.bOK,
 																		  this.bRun,
-																		  this.gnLane1,
+																		  this.gbLane1,
 																		  this.gbLane2,
 																		  this.gbLane3});
 			this.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedSingle;
 			this.MaximizeBox = false;
 			this.Name = "fTester";
 			this.Text = "Tester";
-			this.gnLane1.ResumeLayout(false);
+			this.gbLane1.ResumeLayout(false);
 			this.gbLane2.ResumeLayout(false);
 			this.gbLane3.ResumeLayout(false);
 			this.ResumeLayout(false);
